@@ -1,0 +1,20 @@
+Public Class Bookmarks
+    Inherits SongListObject
+
+    Public Overloads Sub Add(ByRef song As Song)
+        song.Bookmarked = True
+        MyBase.Add(song)
+    End Sub
+
+    ''' <summary>
+    ''' Returns the first song whose Url matches ignoring case, or Nothing.
+    ''' </summary>
+    Public Function Search(ByVal Url As String) As Song
+        For Each i In Me
+            If i.Url.ToLower = Url.ToLower Then
+                Return i
+            End If
+        Next
+        Return Nothing
+    End Function
+End Class
