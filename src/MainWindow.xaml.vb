@@ -319,7 +319,7 @@ Class MainWindow
         End Select
     End Sub
 
-    Public Sub ToggleTimeMode()
+    Public Sub ToggleTimeMode() Handles lblTime.MouseLeftButtonUp
         ' IIf returns Object, so the result has to be cast back to the enum.
         TimeDisplayMode = CType(IIf(TimeDisplayMode = TimeDisplayModeEnum.TimeEllapsed, TimeDisplayModeEnum.TimeEstimated, TimeDisplayModeEnum.TimeEllapsed), TimeDisplayModeEnum)
         ' The label is redrawn at once instead of waiting for the next time event.

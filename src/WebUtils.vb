@@ -10,6 +10,10 @@ Module WebUtils
         Return Web.HttpUtility.UrlDecode(StringToDecode, System.Text.Encoding.UTF8)
     End Function
 
+    Public Function HtmlDecode(ByVal StringToDecode As String) As String
+        Return Web.HttpUtility.HtmlDecode(StringToDecode)
+    End Function
+
     Public Function StripSlashes(ByVal InputTxt As String) As String
 
         ' If the replace throws, the input is returned unchanged.
