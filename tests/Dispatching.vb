@@ -1,5 +1,5 @@
-Imports System.Windows.Threading
-
+' Mono's Dispatchers disturb each other's timers when tests run on several threads at once.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 ''' <summary>
 ''' Runs this thread's Dispatcher, as the program's window does, so that timers tick and
 ''' WebClient events arrive on it.
@@ -9,8 +9,21 @@ Friend Module Dispatching
     ''' Lets the WebClient calls started after it report on this thread's Dispatcher.
     ''' </summary>
     Public Sub UseDispatcher()
-        Threading.SynchronizationContext.SetSynchronizationContext(New DispatcherSynchronizationContext())
+        Threading.SynchronizationContext.SetSynchronizationContext(New DispatcherContext())
     End Sub
+
+    ''' <summary>
+    ''' Posts to this thread's Dispatcher: Mono's WindowsBase leaves DispatcherSynchronizationContext
+    ''' unimplemented.
+    ''' </summary>
+    Private Class DispatcherContext
+        Inherits Threading.SynchronizationContext
+        Private ReadOnly Target As Dispatcher = Dispatcher.CurrentDispatcher
+
+        Public Overrides Sub Post(ByVal callback As Threading.SendOrPostCallback, ByVal state As Object)
+            Target.BeginInvoke(DispatcherPriority.Normal, callback, state)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Pumps until done() is true or the seconds are over; returns done().

@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class SettingsTests
     <Fact>
     Public Sub Favourites_ComeBackMarkedAfterSaveAndReload()

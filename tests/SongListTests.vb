@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class SongListTests
     <Fact>
     Public Sub Add_SkipsAListedUrlInAnyCase()

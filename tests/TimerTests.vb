@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class TimerTests
     <Fact>
     Public Sub FlashBool_OnlyTheFirstReadSeesTrue()

@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class WebUtilsTests
     <Fact>
     Public Sub StripSlashes_RemovesOnlyEscapingBackslashes()
