@@ -1,5 +1,6 @@
 ' Mono's Dispatchers disturb each other's timers when tests run on several threads at once.
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs this thread's Dispatcher, as the program's window does, so that timers tick and
 ''' WebClient events arrive on it.
