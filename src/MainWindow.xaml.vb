@@ -152,6 +152,10 @@ Class MainWindow
             i.Bookmarked = (Bookmarks.Search(i.Url) IsNot Nothing)
             SongList.Add(i)
         Next
+        ' After "More results" the list is scrolled to the first song of the new page.
+        If AllowScrollToNewItems AndAlso SongList.Count > n Then
+            ListView.ScrollIntoView(SongList.Item(n))
+        End If
        
         ' "More results" is enabled only after every service has answered and only if the
         ' aggregator has not reached the end.

@@ -19,6 +19,7 @@ Public Class Song
     Private _isAccessible As Boolean = True
     Private _progress As String
     Private _downloaded As Boolean
+    Private _bookmarked As Boolean
 
     Public Sub New()
     End Sub
@@ -159,10 +160,17 @@ Public Class Song
         End Get
     End Property
     ''' <summary>
-    ''' This is a plain field with no change notification, so BookmarkImage is not refreshed in
+    ''' This property raises no change notification, so BookmarkImage is not refreshed in
     ''' bindings on its own.
     ''' </summary>
-    Public Bookmarked As Boolean
+    Public Property Bookmarked() As Boolean
+        Get
+            Return _bookmarked
+        End Get
+        Set(ByVal value As Boolean)
+            _bookmarked = value
+        End Set
+    End Property
     Public ReadOnly Property BookmarkImage() As String
         Get
             Return IIf(Bookmarked, "Images/bookmark_on.png", "Images/bookmark_off.png")
