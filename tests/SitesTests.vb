@@ -6,14 +6,22 @@ Public Class StandInSites
     Public ReadOnly Sites As StandIn
 
     Public Sub New()
-        Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        free.Start()
-        Dim port As Integer = CType(free.LocalEndpoint, Net.IPEndPoint).Port
-        free.Stop()
+        Dim port As Integer = FreePort()
         Sites = New StandIn(port)
         Sites.Start()
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & port)
     End Sub
+
+    ''' <summary>
+    ''' A port that nothing listens on now.
+    ''' </summary>
+    Public Shared Function FreePort() As Integer
+        Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        free.Start()
+        Dim port As Integer = CType(free.LocalEndpoint, Net.IPEndPoint).Port
+        free.Stop()
+        Return port
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Sites.Stop()
@@ -89,10 +97,7 @@ Public Class SitesTests
     <Fact>
     Public Sub Search_WhenTheSitesDoNotAnswer_ReportsEachPageWithNothing()
         Dim proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
-        Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        closed.Start()
-        closed.Stop()
-        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & CType(closed.LocalEndpoint, Net.IPEndPoint).Port)
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & StandInSites.FreePort())
         Try
             Service.Query("blue harbor")
             Assert.True(Answered(4))
