@@ -39,6 +39,8 @@ Public Class CookieAwareWebClient
             End If
             'Imposta Timeout
             httpRequest.Timeout = _timeout
+            ' Answers sent deflated, as the Accept-Encoding header allows, are unpacked.
+            httpRequest.AutomaticDecompression = DecompressionMethods.Deflate
         End If
         ' Saved after the Referer is set, so the next request points back to this address.
         lastPage = address.ToString()
@@ -83,12 +85,12 @@ Public Class CookieAwareWebClient
     End Function
 
     Protected Overrides Function GetWebResponse(ByVal request As WebRequest, ByVal result As IAsyncResult) As WebResponse
-        ' Any exception here yields Nothing instead of propagating.
+        ' An exception is passed on, so the completion reports it.
         Try
             _responseUri = request.GetResponse().ResponseUri
             Return MyBase.GetWebResponse(request, result)
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
     End Function
 End Class
@@ -158,6 +160,13 @@ Public Class HttpDownloader
         'Cancel, if busy
         If wc IsNot Nothing AndAlso wc.IsBusy Then
             wc.CancelAsync()
+            ' The client stays busy until the cancelled call has ended, which may wait on this
+            ' thread's queue, so the queue is served meanwhile.
+            While wc.IsBusy
+                Dim frame As New System.Windows.Threading.DispatcherFrame
+                System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Sub() frame.Continue = False))
+                System.Windows.Threading.Dispatcher.PushFrame(frame)
+            End While
         End If
 
         ' Cleared before starting, so results of the previous call do not carry over.
@@ -168,21 +177,22 @@ Public Class HttpDownloader
         'Raise progressChanged Event
         RaiseEvent progressChanged(0)
 
+        ' Set, not Add: the client keeps its headers from one call to the next.
         With wc.Headers()
-            .Add(
+            .Set(
                 HttpRequestHeader.UserAgent,
                 "Mozilla/5.0 (Windows; U; Windows NT 5.1; en-US; rv:1.9.1.7) Gecko/20091221 Firefox/3.5.7 GTB6 (.NET CLR 3.5.30729)")
             ' In Visual Basic a Nothing string equals "", so both skip the Referer header.
             If referer <> "" Then
-                .Add(HttpRequestHeader.Referer, referer)
+                .Set(HttpRequestHeader.Referer, referer)
             End If
-            .Add(HttpRequestHeader.Accept, "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8")
-            .Add(HttpRequestHeader.AcceptLanguage, "en-us")
-            .Add(HttpRequestHeader.AcceptEncoding, "deflate")
-            .Add(HttpRequestHeader.AcceptCharset, "utf-8")
+            .Set(HttpRequestHeader.Accept, "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8")
+            .Set(HttpRequestHeader.AcceptLanguage, "en-us")
+            .Set(HttpRequestHeader.AcceptEncoding, "deflate")
+            .Set(HttpRequestHeader.AcceptCharset, "utf-8")
             ' The form content type is sent only for non-empty postData.
             If Not String.IsNullOrEmpty(postData) Then 'This must be a POST request
-                .Add(HttpRequestHeader.ContentType, "application/x-www-form-urlencoded") ' Something like that
+                .Set(HttpRequestHeader.ContentType, "application/x-www-form-urlencoded") ' Something like that
             End If
         End With
 

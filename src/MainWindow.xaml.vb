@@ -116,6 +116,12 @@ Class MainWindow
         Effects.FadeIn(imgLoading, 0.5, True)
         btnNext.IsEnabled = False
 
+        ' The previous search's late answers must not reach the new list.
+        If Service IsNot Nothing Then
+            RemoveHandler Service.QueryCompleted, AddressOf SearchCompleted
+            RemoveHandler Service.QueryStarted, AddressOf SearchStarted
+        End If
+
         ' Crea un mergeresults
         Service = New ServiceAggregator
 
@@ -140,6 +146,7 @@ Class MainWindow
         End If
         ' data è null quando questo metodo viene chiamato dall'evento DonwloadFailed della classe BaseService
         If data Is Nothing Then
+            If Service.GetActiveQueriesCount = 0 Then btnNext.IsEnabled = Not Service.IsEOF
             Exit Sub
         End If
 
@@ -186,7 +193,7 @@ Class MainWindow
             PlaySong(GetDataContext.Item(ListView.SelectedIndex))
             ' Altrimenti leggiamo la prima canzone che troviamo
             ' NOTA: non dovrebbe mai succedere
-        ElseIf SongList.Count > 0 Then
+        ElseIf GetDataContext.Count > 0 Then
             PlaySong(GetDataContext.Item(0))
         End If
     End Sub
@@ -214,9 +221,9 @@ Class MainWindow
             Song.LocalFilename = ""
         End If
 
-        ' When Player.URL already equals Song.Url the source is kept, so pressing play after a
-        ' pause resumes the track instead of reloading it.
-        If Player.URL Is Nothing OrElse Player.URL <> Song.Url Then
+        ' When Player.URL already holds Song.Url or its saved file the source is kept, so pressing
+        ' play after a pause resumes the track instead of reloading it.
+        If Player.URL Is Nothing OrElse (Player.URL <> Song.Url AndAlso Player.URL <> Song.LocalFilename) Then
             Player.URL = CType(IIf(Song.LocalFilename <> "", Song.LocalFilename, Song.Url), String)
         End If
 

@@ -191,14 +191,14 @@ Public Class SongListObject
     Public CheckForUnqUrl As Boolean = True
 
     Public Overloads Sub Add(ByVal song As Song)
-        ' A blank title is replaced before the duplicate check, so a song that is then skipped
-        ' still has the new title.
-        If song.Title.Trim = "" Then
+        ' A blank or missing title is replaced before the duplicate check, so a song that is then
+        ' skipped still has the new title.
+        If String.IsNullOrWhiteSpace(song.Title) Then
             song.Title = "[untitled]"
         End If
         If CheckForUnqUrl Then
             For Each s As Song In Me
-                If s.Url.ToLower = song.Url.ToLower Then
+                If LCase(s.Url) = LCase(song.Url) Then
                     RaiseEvent SongSkipped(song)
                     Exit Sub
                 End If

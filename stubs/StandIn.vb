@@ -163,6 +163,15 @@ Public Class StandIn
     Private Sub Send(ByVal context As HttpListenerContext, ByVal answer As String)
         Dim body() As Byte = Text.Encoding.UTF8.GetBytes(answer)
         context.Response.ContentType = If(answer.StartsWith("{"), "application/json", "text/html") & "; charset=utf-8"
+        ' As the sites do, a page goes deflated to a client that accepts it.
+        If If(context.Request.Headers("Accept-Encoding"), "").Contains("deflate") Then
+            Dim packed As New IO.MemoryStream
+            Using deflate As New IO.Compression.DeflateStream(packed, IO.Compression.CompressionMode.Compress)
+                deflate.Write(body, 0, body.Length)
+            End Using
+            body = packed.ToArray
+            context.Response.AddHeader("Content-Encoding", "deflate")
+        End If
         context.Response.ContentLength64 = body.Length
         context.Response.OutputStream.Write(body, 0, body.Length)
         context.Response.Close()

@@ -62,7 +62,8 @@ Public Class SitesTests
         Assert.True(Answered(4))
         Dim expected() As String = {"Salt & Pepper Club - Don't Stop the Beat", "Salt & Pepper Club - Rock 'n' Roll Kitchen", "Salt & Pepper Club - Spice Market"}
         Assert.Equal(expected, Listed.Select(Function(s) s.Title).OrderBy(Function(t) t))
-        ' Each site's page is read whole: titles unescaped, file addresses decoded.
+        ' Each site's page, which the stand-in sends deflated, is read whole: titles unescaped,
+        ' file addresses decoded.
         For Each page In Pages
             Assert.Equal(expected, page.Value.Select(Function(s) s.Title).OrderBy(Function(t) t))
             Assert.All(page.Value, Sub(s) Assert.Equal(StandIn.FileUrl(s.Title), s.Url))
@@ -123,6 +124,22 @@ Public Class SitesTests
         Assert.StartsWith(song.Title, IO.File.ReadAllText(file))
         Assert.True(progress.Where(Function(p) p > 0 AndAlso p < 100).Count > 1)
         Assert.Equal(progress.OrderBy(Function(p) p), progress)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub Download_WhileTheClientIsBusy_EndsTheRunningCallAndSendsEachHeaderOnce()
+        ' As the suggestion box asks again while its last request still runs.
+        Dim downloader As New HttpDownloader
+        Dim ended As New List(Of Boolean)
+        AddHandler downloader.downloadCompleted, Sub(d) ended.Add(d.isSuccess)
+        Dim file As String = IO.Path.GetTempFileName()
+        downloader.download(StandIn.FileUrl("Nora Vale - Letters"), HttpDownloader.DownloadMode.MODE_BINARY, file)
+        downloader.download("http://dilandau.eu/api/suggest_query/", HttpDownloader.DownloadMode.MODE_TEXT, Nothing, "query=nora")
+        Assert.True(RunUntil(Function() ended.Count = 2))
+        Assert.Equal({False, True}, ended)
+        Assert.Contains("Nora Vale - Letters", downloader.response)
+        Assert.Equal("en-us", downloader.getWebClientObject.Headers(Net.HttpRequestHeader.AcceptLanguage))
         IO.File.Delete(file)
     End Sub
 

@@ -12,10 +12,11 @@ Public Class SongListTests
     End Sub
 
     <Fact>
-    Public Sub Add_NamesABlankTitle()
+    Public Sub Add_NamesABlankOrMissingTitle()
         Dim list As New SongListObject
         list.Add(New Song With {.Title = "  ", .Url = "http://host/x.mp3"})
-        Assert.Equal("[untitled]", list(0).Title)
+        list.Add(New Song)
+        Assert.Equal({"[untitled]", "[untitled]"}, list.Select(Function(s) s.Title))
     End Sub
 
     <Fact>
