@@ -145,9 +145,9 @@ Class MainWindow
             Effects.FadeOut(imgLoading, 0.5, True)
         End If
         ' data è null quando questo metodo viene chiamato dall'evento DonwloadFailed della classe BaseService
+        ' A failed page adds no songs, but "More results" below still follows it.
         If data Is Nothing Then
-            If Service.GetActiveQueriesCount = 0 Then btnNext.IsEnabled = Not Service.IsEOF
-            Exit Sub
+            data = New Song() {}
         End If
 
         Dim n As Integer
