@@ -5,8 +5,8 @@ Friend Module Effects
 
     'Non modificare la modalita Async = True
     Private Sub Sleep(ByVal Seconds As Double)
-        Dim Oro As DateTime = Now.Add(New TimeSpan(0, 0, 0, Math.Floor(Seconds), (Seconds - Math.Floor(Seconds)) * 1000))
-        Do While Now < Oro
+        Dim EndTime As DateTime = Now.Add(New TimeSpan(0, 0, 0, Math.Floor(Seconds), (Seconds - Math.Floor(Seconds)) * 1000))
+        Do While Now < EndTime
             System.Windows.Forms.Application.DoEvents()
         Loop
     End Sub

@@ -37,9 +37,9 @@ Class FlashBool
         Get
             ' Reading returns the stored value and resets it to False, so only the first read
             ' after setting sees True.
-            Dim _VAL_1 As Boolean = _val
+            Dim wasSet As Boolean = _val
             _val = False
-            Return _VAL_1
+            Return wasSet
         End Get
         Set(ByVal value As Boolean)
             _val = value
