@@ -86,12 +86,8 @@ Public Class CookieAwareWebClient
 
     Protected Overrides Function GetWebResponse(ByVal request As WebRequest, ByVal result As IAsyncResult) As WebResponse
         ' An exception is passed on, so the completion reports it.
-        Try
-            _responseUri = request.GetResponse().ResponseUri
-            Return MyBase.GetWebResponse(request, result)
-        Catch ex As Exception
-            Throw
-        End Try
+        _responseUri = request.GetResponse().ResponseUri
+        Return MyBase.GetWebResponse(request, result)
     End Function
 End Class
 
@@ -137,7 +133,7 @@ Public Class HttpDownloader
     End Function
     Public Function getWebClientObject() As CookieAwareWebClient
         'Ritorna questo oggetto
-        Return IIf(wc Is Nothing, Nothing, wc)
+        Return wc
     End Function
     ''' <summary>
     ''' cancelled is set only if a download was actually running.

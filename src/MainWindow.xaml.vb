@@ -224,7 +224,7 @@ Class MainWindow
         ' When Player.URL already holds Song.Url or its saved file the source is kept, so pressing
         ' play after a pause resumes the track instead of reloading it.
         If Player.URL Is Nothing OrElse (Player.URL <> Song.Url AndAlso Player.URL <> Song.LocalFilename) Then
-            Player.URL = CType(IIf(Song.LocalFilename <> "", Song.LocalFilename, Song.Url), String)
+            Player.URL = IIf(Song.LocalFilename <> "", Song.LocalFilename, Song.Url)
         End If
 
         lblSongTitle.Content = Song.Title
@@ -331,8 +331,7 @@ Class MainWindow
     End Sub
 
     Public Sub ToggleTimeMode() Handles lblTime.MouseLeftButtonUp
-        ' IIf returns Object, so the result has to be cast back to the enum.
-        TimeDisplayMode = CType(IIf(TimeDisplayMode = TimeDisplayModeEnum.TimeEllapsed, TimeDisplayModeEnum.TimeEstimated, TimeDisplayModeEnum.TimeEllapsed), TimeDisplayModeEnum)
+        TimeDisplayMode = IIf(TimeDisplayMode = TimeDisplayModeEnum.TimeEllapsed, TimeDisplayModeEnum.TimeEstimated, TimeDisplayModeEnum.TimeEllapsed)
         ' The label is redrawn at once instead of waiting for the next time event.
         UpdatePlayingTime(Player.GetPosition)
     End Sub
@@ -486,7 +485,7 @@ Class MainWindow
     Private Sub onSongDownloadCompleted(ByVal song As Song, ByVal success As Boolean)
         ' A successful download shows the completed state (2). A failed one shows the error state
         ' (3).
-        SetDownloadButtonState(CType(song.UserData, Image), CInt(IIf(success, 2, 3)))
+        SetDownloadButtonState(CType(song.UserData, Image), IIf(success, 2, 3))
     End Sub
 
     Private Sub SetDownloadButtonState(ByVal _button As Image, ByVal state As Integer)

@@ -54,7 +54,7 @@ Public Class Song
     Public Sub SetDurationFromSec(ByVal s As Integer)
         ' For example, 125 seconds gives min 2 and sec 5, shown as "2:05". Minutes are not padded
         ' or capped, so 3600 shows "60:00".
-        Dim min As Integer = Math.Floor(s / 60).ToString
+        Dim min As Integer = Math.Floor(s / 60)
         Dim sec As Integer = s - min * 60
         Duration = min.ToString & ":" & sec.ToString.PadLeft(2, "0")
     End Sub
