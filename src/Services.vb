@@ -53,12 +53,11 @@ Public Class DilandauAutoCompletionService
         ' A fetch needs at least three characters. At exactly two the box is neither refreshed nor
         ' closed, so the current list stays.
         If TextBoxObject.Text.Length > 2 Then
-            Dim val_ As String = TextBoxObject.Text
             ' The busy request is dropped so that only suggestions for the newest text are shown.
             If Downloader.getWebClientObject.IsBusy Then
                 Downloader.getWebClientObject.CancelAsync()
             End If
-            Downloader.download("http://dilandau.eu/api/suggest_query/", HttpDownloader.DownloadMode.MODE_TEXT, Nothing, "query=" & WebUtils.URLEncode(val_))
+            Downloader.download("http://dilandau.eu/api/suggest_query/", HttpDownloader.DownloadMode.MODE_TEXT, Nothing, "query=" & WebUtils.URLEncode(TextBoxObject.Text))
         Else
             If TextBoxObject.Text.Length < 2 Then
                 CloseSuggestionBox()
@@ -161,7 +160,6 @@ Public Class DilandauService
 
     Public Overrides Sub Query(ByVal queryString As String)
         Me.queryString = queryString
-        Dim param As Specialized.NameValueCollection = New Specialized.NameValueCollection()
         If CurrentPage = 1 Then
             Downloader.download("http://dilandau.eu/search/", HttpDownloader.DownloadMode.MODE_TEXT, Nothing, "query=" & WebUtils.URLEncode(queryString))
         Else
@@ -237,7 +235,6 @@ Public Class GrooveSharkService
 
     Public Overrides Sub Query(ByVal queryString As String)
         Me.queryString = queryString
-        Dim param As Specialized.NameValueCollection = New Specialized.NameValueCollection()
         Dim s As String = "{""header"":{""client"":""htmlshark"",""clientRevision"":20101222,""privacy"":0,""country"":{""ID"":""184"",""CC1"":""0"",""CC2"":""0"",""CC3"":""36028797018963968"",""CC4"":""0"",""IPR"":""9587""},""uuid"":""YOUR_UUID"",""session"":""YOUR_SESSION_ID"",""token"":""YOUR_TOKEN""},""method"":""getSearchResultsEx"",""parameters"":{""query"":""amel bent"",""type"":""Songs"",""guts"":0,""ppOverride"":false}}"
         Downloader.download("http://listen.grooveshark.com/more.php?getSearchResultsEx", HttpDownloader.DownloadMode.MODE_TEXT, Nothing, s)
         EOF = True
