@@ -11,7 +11,7 @@ Public Class Bookmarks
     ''' </summary>
     Public Function Search(ByVal Url As String) As Song
         For Each i In Me
-            If i.Url.ToLower = Url.ToLower Then
+            If LCase(i.Url) = LCase(Url) Then
                 Return i
             End If
         Next

@@ -27,6 +27,7 @@ Public Class SongListTests
         Assert.True(song.Bookmarked)
         Assert.Same(song, marks.Search("http://HOST/one.mp3"))
         Assert.Null(marks.Search("http://host/two.mp3"))
+        Assert.Null(marks.Search(Nothing))
     End Sub
 
     <Theory>
