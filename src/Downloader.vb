@@ -156,9 +156,10 @@ Public Class HttpDownloader
         'Cancel, if busy
         If wc IsNot Nothing AndAlso wc.IsBusy Then
             wc.CancelAsync()
-            ' The client stays busy until the cancelled call has ended, which may wait on this
-            ' thread's queue, so the queue is served meanwhile.
-            While wc.IsBusy
+            ' The cancelled call ends with its completion, which is posted to this thread's queue, so
+            ' the queue is served until that has run. The client reports not busy a moment before it
+            ' takes a new call, so IsBusy is not waited on.
+            While Not done
                 Dim frame As New System.Windows.Threading.DispatcherFrame
                 System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Sub() frame.Continue = False))
                 System.Windows.Threading.Dispatcher.PushFrame(frame)

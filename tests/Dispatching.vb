@@ -21,8 +21,11 @@ Friend Module Dispatching
         Inherits Threading.SynchronizationContext
         Private ReadOnly Target As Dispatcher = Dispatcher.CurrentDispatcher
 
+        ' At Background, as the timers and the downloader's wait post: Mono's Dispatcher marks waiting
+        ' work of all priorities in one word, locked per priority, so a post at another priority from
+        ' another thread can be lost and never run.
         Public Overrides Sub Post(ByVal callback As Threading.SendOrPostCallback, ByVal state As Object)
-            Target.BeginInvoke(DispatcherPriority.Normal, callback, state)
+            Target.BeginInvoke(DispatcherPriority.Background, callback, state)
         End Sub
     End Class
 
